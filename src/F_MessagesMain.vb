@@ -108,7 +108,7 @@ Public Class F_MessagesMain
     Private Sub CMD_ShowAll_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CMD_ShowAll.Click
         ' Rows are cleared first so the reload does not append to the rows already shown.
         LST_Messages.Items.Clear()
-        Call QuateVan.MessagesShow(-1, QuateVan.MsgTypes.IsNone, Me)
+        Call QuateVan.MessagesShow(-1, QuateVan.MsgTypes.unknown, Me)
     End Sub
 #End Region
 
