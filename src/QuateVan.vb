@@ -201,9 +201,6 @@ Public Class QuateVan
                                       Optional ByVal MsgType As MsgTypes = MsgTypes.IsError_Critical, _
                                       Optional ByVal ShowMessage As Boolean = False) As TORTERIOMessage
 
-        ' Errors are swallowed, so callers must expect Nothing.
-        On Error Resume Next
-
         'Abhängig von TORTERIOMessage unterschiedlich initialisieren:
         Dim MsgObj As TORTERIOMessage = Nothing
 
@@ -220,6 +217,10 @@ Public Class QuateVan
                 End If
             End If
         End If
+
+        ' Only set here: On Error resets Err, which the ErrObject constructor above must
+        ' still read. Errors while showing are swallowed.
+        On Error Resume Next
 
         If ShowMessage AndAlso Not (MsgObj Is Nothing) Then MsgObj.Show()
 

@@ -45,6 +45,16 @@ Public Class QuateVanTests
     End Sub
 
     <Fact>
+    Public Sub MessageAdd_ErrObject_KeepsErrDetails()
+        Dim m As QuateVan.TORTERIOMessage
+        On Error Resume Next
+        Err.Raise(513, "ExSrc", "raised on purpose")
+        m = QuateVan.MessageAdd("err object", "Test.Err", Err, QuateVan.MsgTypes.IsError_NonCritical)
+        On Error GoTo 0
+        Assert.Contains("ErrNr: 513    ExSrc (0)" & vbNewLine & "raised on purpose", m.MessageLong)
+    End Sub
+
+    <Fact>
     Public Sub MessagesLastID_AndErrOccured()
         Dim LastErrID As Long = QuateVan.MessagesLastID()
         Dim nc As QuateVan.TORTERIOMessage = QuateVan.MessageAdd("nicht kritisch", "Test.Last", , QuateVan.MsgTypes.IsError_NonCritical)
