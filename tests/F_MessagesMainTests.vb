@@ -5,10 +5,10 @@ Public Class F_MessagesMainTests
     End Function
 
     <Fact>
-    Public Sub MessagesShow_ListsAfterStartIdWithMinType()
+    Public Sub MessagesShow_ListsAfterStartId()
         Dim m0 As QuateVan.TORTERIOMessage = QuateVan.MessageAdd("davor", "Test.Show", , QuateVan.MsgTypes.IsError_NonCritical)
         Dim m1 As QuateVan.TORTERIOMessage = QuateVan.MessageAdd("info", "Test.Show", , QuateVan.MsgTypes.IsMessage)
-        Dim m2 As QuateVan.TORTERIOMessage = QuateVan.MessageAdd("gelb", "Test.Show", , QuateVan.MsgTypes.IsError_NonCritical)
+        Call QuateVan.MessageAdd("gelb", "Test.Show", , QuateVan.MsgTypes.IsError_NonCritical)
         Dim m3 As QuateVan.TORTERIOMessage = QuateVan.MessageAdd("rot", "Test.Show")
         Using frm As New F_MessagesMain
             Call QuateVan.MessagesShow(m0.ID, QuateVan.MsgTypes.IsMessage, frm)

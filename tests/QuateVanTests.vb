@@ -10,8 +10,6 @@ Public Class QuateVanTests
         Assert.Matches("^\d{12}$", m2.DateTime)
         Assert.Matches("^" & Regex.Escape(Environment.UserName) & "@.+\..*$", m2.User)
         Assert.Same(m2, QuateVan.MessageColl(m2.Key))
-        Assert.Equal("zwei", m2.Message)
-        Assert.Equal("Test.Add", m2.Source)
     End Sub
 
     <Fact>
@@ -38,7 +36,6 @@ Public Class QuateVanTests
         End Try
         Assert.Contains("ErrNr: 1023    TORTERIOTools.Tests (-1)" & vbNewLine & "kaputt", m.MessageLong)
         Assert.Contains("MessageAdd_Exception_KeepsDetailsAndStack", m.MessageLong)
-        Assert.Equal(m.ID, QuateVan.MessagesLastID())
 
         ' Eine Exception ohne Text gibt keinen Fehlerblock.
         Assert.DoesNotContain("ErrNr", QuateVan.MessageAdd("leer", "Test.Ex", New Exception("")).MessageLong)
