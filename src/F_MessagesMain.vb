@@ -80,8 +80,9 @@ Public Class F_MessagesMain
 #End Region
 
 #Region "STA_Main"
-    Private Sub LST_Messages_ColumnWidthChanging(ByVal sender As Object, ByVal e As System.Windows.Forms.ColumnWidthChangingEventArgs) Handles LST_Messages.ColumnWidthChanging
-        Call LSTResizeLastColumn(LST_Messages)
+    Private Sub LST_Messages_ColumnWidthChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.ColumnWidthChangedEventArgs) Handles LST_Messages.ColumnWidthChanged
+        ' Erst nach der Änderung stehen die neuen Breiten fest; die letzte Spalte behält die Breite des Benutzers.
+        If e.ColumnIndex < LST_Messages.Columns.Count - 1 Then Call LSTResizeLastColumn(LST_Messages)
     End Sub
 
     Private Sub LST_Messages_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles LST_Messages.Resize

@@ -85,6 +85,8 @@ Public Class F_MessagesMainTests
             Assert.Contains("TORTERIO", Panels(3).Text)
             Dim Lst As ListView = List(frm)
             Assert.Equal(Lst.Width - Lst.Columns(0).Width - Lst.Columns(1).Width - 1, Lst.Columns(2).Width)
+            Lst.Columns(1).Width = 200
+            Assert.Equal(Lst.Width - Lst.Columns(0).Width - 200 - 1, Lst.Columns(2).Width)
         End Using
     End Sub
 
