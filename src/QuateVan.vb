@@ -277,8 +277,11 @@ Public Class QuateVan
         End If
 
         ' A form passed in by the caller is only filled. Only a form created here is shown,
-        ' and it is shown modally.
-        If FormObj Is Nothing Then frmMsg.ShowDialog()
+        ' and it is shown modally and released once it is closed.
+        If FormObj Is Nothing Then
+            frmMsg.ShowDialog()
+            frmMsg.Dispose()
+        End If
 
     End Sub
 

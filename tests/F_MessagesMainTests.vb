@@ -18,6 +18,19 @@ Public Class F_MessagesMainTests
             Assert.Equal(m3.Key, Rows(2).Text)
             Assert.False(frm.Visible)
         End Using
+        Dim Shown As F_MessagesMain = Nothing, ShownRows As Integer
+        Dim CloseDialog As EventHandler = Sub(sender, e)
+                                              If Shown Is Nothing AndAlso Application.OpenForms.Count > 0 Then
+                                                  Shown = CType(Application.OpenForms(0), F_MessagesMain)
+                                                  ShownRows = List(Shown).Items.Count
+                                                  Shown.Close()
+                                              End If
+                                          End Sub
+        AddHandler Application.Idle, CloseDialog
+        Call QuateVan.MessagesShow(m0.ID)
+        RemoveHandler Application.Idle, CloseDialog
+        Assert.Equal(1, ShownRows)
+        Assert.True(Shown.IsDisposed)
     End Sub
 
     <Fact>
